@@ -65,7 +65,7 @@ Public Class FPExp
         'Required by Fixed Platform
         mProperties = CreateParams()
         ' The export file mask is published through the params at construction.
-        ParamsValue(mProperties, New String() {"FileMask"}) = SStr(safStrings.str_XBRL, "", "")
+        ParamsValue(mProperties, New String() {"FileMask"}) = SStr(safStrings.strFileMask, "", "")
 
     End Sub
     Public Sub New()
@@ -140,7 +140,7 @@ Public Class FPExp
         If File.Exists(FileName) Then
             ' Answering No ends the export silently. The check uses the name as passed, before
             ' ".zip" is appended.
-            If mCallback.MsgBox(0, SStr(safStrings.str_ReplaceFileYN, FileName), MsgBoxStyleEnum.vbYesNo Or MsgBoxStyleEnum.vbQuestion, "", "", 0) = SAFMsgBoxResult.safNo Then GoTo ExitSuccess
+            If mCallback.MsgBox(0, SStr(safStrings.str_OverwriteFile, FileName), MsgBoxStyleEnum.vbYesNo Or MsgBoxStyleEnum.vbQuestion, "", "", 0) = SAFMsgBoxResult.safNo Then GoTo ExitSuccess
         End If
 
         On Error GoTo ErrHandler

@@ -82,6 +82,7 @@ Module UIStrings
         Map_Str(safStrings.str_EnumeratingContexts, "Enumerating contexts...", "Kontekstide enumereerimine...")
         Map_Str(safStrings.str_InsertingData, "Insert rows in temp table...", "Andmete kogumine...")
         Map_Str(safStrings.str_ExportingData, "Exporting data...", "Andmete eksport...")
+        Map_Str(safStrings.str_ErrLenCompanyRefNo, "Registration code is longer than 15 characters", "Registrikood on pikem kui 15 märki")
     End Sub
     Public Function SStr(ByVal sID As safStrings, ByVal ParamArray Params() As Object) As String
         Dim sRead As String = ""
