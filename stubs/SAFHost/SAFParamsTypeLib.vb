@@ -9,7 +9,7 @@ Namespace SAFParamsTypeLib
 
         Private Class ParamsSet
             Implements ISAFParams
-            Public ReadOnly Values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+            Public ReadOnly Values As New Dictionary(Of String, Object)
         End Class
 
         Public Function CreateParams() As ISAFParams

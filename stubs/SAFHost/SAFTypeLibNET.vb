@@ -25,7 +25,7 @@ Namespace SAFTypeLibNET
         safNo = 7
     End Enum
 
-    ''' <summary>Progress notices; the plug-in also passes 1, which closes its progress.</summary>
+    ''' <summary>Progress notices; the plug-in also passes 1 by number when an export ends.</summary>
     Public Enum enuSAFNotifies
         safNotifyForward = 2
         safNotifyMax = 3
