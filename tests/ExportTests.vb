@@ -3,7 +3,7 @@ Public Class ExportTests
     Private Shared ReadOnly Xbrli As XNamespace = "http://www.xbrl.org/2003/instance"
     Private Shared ReadOnly Xbrldi As XNamespace = "http://xbrl.org/2006/xbrldi"
 
-    ''' <summary>The context of the fact of that local name and text.</summary>
+    ''' <summary>The context that the fact refers to.</summary>
     Private Shared Function ContextOf(ByVal Fact As XElement) As XElement
         Return Fact.Document.Root.Elements(Xbrli + "context").Single(Function(Context) Context.@id = Fact.@contextRef)
     End Function
@@ -32,7 +32,8 @@ Public Class ExportTests
             Dim Cash As XElement = Facts(Instance, "Cash").Single(Function(Fact) Fact.Value = "1235")
             Assert.Equal({"0", "valuuta"}, {Cash.@decimals, Cash.@unitRef})
             Assert.Equal("2018-12-31", ContextOf(Cash).Descendants(Xbrli + "instant").Single().Value)
-            Assert.Equal({"0", Nothing}, {Facts(Instance, "NumberOfShares").First().@decimals, Facts(Instance, "NumberOfShares").First().@unitRef})
+            Dim Shares As XElement = Facts(Instance, "NumberOfShares").First()
+            Assert.Equal({"0", Nothing}, {Shares.@decimals, Shares.@unitRef})
             Dim Activity As XElement = Facts(Instance, "EntityActivity").Single()
             Assert.Equal({"Retail trade", Nothing}, {Activity.Value, Activity.@decimals})
             Assert.Equal({"2018-01-01", "2018-12-31"}, ContextOf(Activity).Descendants().Where(Function(Element) Element.Name.LocalName.EndsWith("Date")).Select(Function(Element) Element.Value))
