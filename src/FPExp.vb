@@ -137,12 +137,6 @@ Public Class FPExp
         mErrText = SStr(safStrings.str_ExpDataError)
         Me.mSAFConnect = SAFObject.SAFConnect
 
-        If File.Exists(FileName) Then
-            ' Answering No ends the export silently. The check uses the name as passed, before
-            ' ".zip" is appended.
-            If mCallback.MsgBox(0, SStr(safStrings.str_OverwriteFile, FileName), MsgBoxStyleEnum.vbYesNo Or MsgBoxStyleEnum.vbQuestion, "", "", 0) = SAFMsgBoxResult.safNo Then GoTo ExitSuccess
-        End If
-
         On Error GoTo ErrHandler
         DescertifiedOnly = mSAFConnect.GetUserOption(0, "FRDescription", "FRCompanyType", 0, False)
 
@@ -180,6 +174,11 @@ Public Class FPExp
         End If
         tmpXBRLSchName = Left(FileName, Len(FileName) - 4) & ".xsd"
         tmpXBRLxmlName = Left(FileName, Len(FileName) - 4) & ".xml"
+
+        If File.Exists(FileName) Then
+            ' Answering No ends the export silently. The check uses the name with ".zip" appended.
+            If mCallback.MsgBox(0, SStr(safStrings.str_OverwriteFile, FileName), MsgBoxStyleEnum.vbYesNo Or MsgBoxStyleEnum.vbQuestion, "", "", 0) = SAFMsgBoxResult.safNo Then GoTo ExitSuccess
+        End If
 
         ' tmpstr2 keeps only the schema's file name, e.g. "report.xsd". It becomes the relative
         ' schemaRef further down, so unlike tmpstr1 it must not be reused before then.
