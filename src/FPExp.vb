@@ -718,6 +718,10 @@ Public Class FPExp
         XMLreaderSettings = New XmlReaderSettings()
         XMLreaderSettings.ValidationType = ValidationType.Schema
         AddHandler XMLreaderSettings.ValidationEventHandler, AddressOf ValidationEventHandler
+        ' The packaged instance is validated against the trimmed schema beside it. The plain one
+        ' names only the public taxonomy schema on its server, so it is read without a schema.
+        If UseSchemaRefernce Then XMLreaderSettings.Schemas.Add(Nothing, tmpXBRLSchName)
+        xmlValidationErrors = ""
 
         ' The reader validates as it reads, so walking to the end is what raises every validation
         ' event.

@@ -80,6 +80,18 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub PackagedExportRefusesAnInstanceThatItsSchemaRejects()
+        Using Host As New TestHost(Packaged:=True)
+            ' AllRoles.xsd imports a taxonomy schema that gives Cash a date type.
+            File.WriteAllText(Host.FilePath("cor.xsd"), "<xs:schema xmlns:xs=""http://www.w3.org/2001/XMLSchema"" targetNamespace=""http://xbrl.eesti.ee/taxonomy/et-gaap_2018-01-01/""><xs:element name=""Cash"" type=""xs:date""/></xs:schema>")
+            File.WriteAllText(TestHost.AllRoles, File.ReadAllText(TestHost.AllRoles).Replace("http://xbrl.eesti.ee/taxonomy/et-gaap_2018-01-01/et-gaap-cor_2018-01-01.xsd", New Uri(Host.FilePath("cor.xsd")).AbsoluteUri))
+            Host.Export()
+            Assert.Contains("Invalid XML structure!", Assert.Single(Host.Messages))
+            Assert.False(File.Exists(Host.FilePath("report.zip")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AnsweringNoToTheOverwriteQuestionKeepsTheFile()
         Using Host As New TestHost
             File.WriteAllText(Host.FilePath("report.zip"), "old")

@@ -11,7 +11,7 @@ Friend Class TestHost
     Public ReadOnly Messages As New List(Of String)
     ''' <summary>The answer to a Yes/No question.</summary>
     Public Answer As SAFMsgBoxResult = SAFMsgBoxResult.safYes
-    Private Shared ReadOnly AllRoles As String = Path.Combine(My.Application.Info.DirectoryPath, "AllRoles.xsd")
+    Public Shared ReadOnly AllRoles As String = Path.Combine(My.Application.Info.DirectoryPath, "AllRoles.xsd")
 
     Public Sub New(Optional ByVal Packaged As Boolean = False)
         Directory.CreateDirectory(Folder)
