@@ -75,6 +75,8 @@ Module UIStrings
         Map_Str(safStrings.str_OverwriteFile, "File %s already exists. Overwrite?", "Fail %s on juba olemas, kas kirjutada üle?")
         Map_Str(safStrings.str_NoData, "No data to export", "Andmed puuduvad")
         Map_Str(safStrings.str_ErrOwnerData, "Owner data missing!", "Omafirma andmed puudu!")
+        Map_Str(safStrings.str_ErrDefaultRegisters, "Default registers missing!", "Vaikimisi registrid puudu!")
+        Map_Str(safStrings.str_ErrInsertRecord, "Can not insert record", "Kirje lisamine ebaõnnestus!")
 
         Map_Str(safStrings.str_ErrAdd, "Can not add ", " lisamine ebaõnnestus!")
         Map_Str(safStrings.str_MesFormCaption, "SAF import log", "SAF import log")
