@@ -116,7 +116,7 @@ Public Class FPExp
         Dim rNd As XmlNode
 
         Dim tmpstr1, tmpstr2 As String
-        Dim DescertifiedOnly As Integer
+        Dim CompanyTypeID As Integer
         Dim AorS As Boolean
         Dim tmpSF As ISAFObject
 
@@ -138,7 +138,7 @@ Public Class FPExp
         Me.mSAFConnect = SAFObject.SAFConnect
 
         On Error GoTo ErrHandler
-        DescertifiedOnly = mSAFConnect.GetUserOption(0, "FRDescription", "FRCompanyType", 0, False)
+        CompanyTypeID = mSAFConnect.GetUserOption(0, "FRDescription", "FRCompanyType", 0, False)
 
         Dim ProfitAllocationDecision As String
 
@@ -149,8 +149,8 @@ Public Class FPExp
 
         ' A company type id of 0 means none is set and counts like AS or SE. Otherwise only the
         ' type codes "AS" and "SE" set AorS.
-        If DescertifiedOnly <> 0 Then
-            Dim rstAOrS As ISAFObject = mSAFConnect.Parent.InitObject("select code from frcompanytype where id=" & DescertifiedOnly, "", "", "", SAFRecordSetType.safReadOnly)
+        If CompanyTypeID <> 0 Then
+            Dim rstAOrS As ISAFObject = mSAFConnect.Parent.InitObject("select code from frcompanytype where id=" & CompanyTypeID, "", "", "", SAFRecordSetType.safReadOnly)
 
             tmpstr1 = rstAOrS("code")
             If tmpstr1 = "AS" Or tmpstr1 = "SE" Then
