@@ -160,17 +160,17 @@ Public Class FPExp
             AorS = True
         End If
 
-        Dim tmpXBRLzipName As String
+        Dim tmpXBRLInstanceName As String
         Dim tmpXBRLSchName As String
         Dim tmpXBRLxmlName As String
         ' Option Compare Text makes ".ZIP" match as well. "C:\out\report" becomes
         ' "C:\out\report.zip", and the work files are report.xbrl, report.xsd and report.xml
         ' beside it.
         If Right(FileName, 4) = ".zip" Then
-            tmpXBRLzipName = Left(FileName, Len(FileName) - 4) & ".xbrl"
+            tmpXBRLInstanceName = Left(FileName, Len(FileName) - 4) & ".xbrl"
         Else
             FileName = FileName & ".zip"
-            tmpXBRLzipName = Left(FileName, Len(FileName) - 4) & ".xbrl"
+            tmpXBRLInstanceName = Left(FileName, Len(FileName) - 4) & ".xbrl"
         End If
         tmpXBRLSchName = Left(FileName, Len(FileName) - 4) & ".xsd"
         tmpXBRLxmlName = Left(FileName, Len(FileName) - 4) & ".xml"
@@ -710,7 +710,7 @@ Public Class FPExp
         domXBRL = Nothing
         ' The instance is saved first and validated from disk. If validation fails, the .xbrl file
         ' stays in place.
-        domOB.Save(tmpXBRLzipName)
+        domOB.Save(tmpXBRLInstanceName)
         domOB = Nothing
         domOB = New XmlDocument
         Dim XMLreaderSettings As XmlReaderSettings
@@ -725,7 +725,7 @@ Public Class FPExp
 
         ' The reader validates as it reads, so walking to the end is what raises every validation
         ' event.
-        reader = XmlReader.Create(tmpXBRLzipName, XMLreaderSettings)
+        reader = XmlReader.Create(tmpXBRLInstanceName, XMLreaderSettings)
 
         While (reader.Read())
 
@@ -751,7 +751,7 @@ Public Class FPExp
             mZip.Name = FileName
             ' An empty directory puts each file at the archive root, which the relative schemaRef
             ' depends on.
-            mZip.AddFile(tmpXBRLzipName, "")
+            mZip.AddFile(tmpXBRLInstanceName, "")
             mZip.AddFile(tmpXBRLSchName, "")
             mZip.AddFile(tmpXBRLxmlName, "")
 
@@ -762,7 +762,7 @@ Public Class FPExp
                 mCallback.MsgBox(1, SStr(safStrings.str_ZipFileProblem) & vbNewLine & g_ZipError, MsgBoxStyleEnum.vbExclamation, "", "", 0)
             End If
             ' The work files are deleted whether or not the zip succeeded.
-            File.Delete(tmpXBRLzipName)
+            File.Delete(tmpXBRLInstanceName)
             File.Delete(tmpXBRLSchName)
             File.Delete(tmpXBRLxmlName)
         End If
