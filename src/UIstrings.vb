@@ -6,8 +6,7 @@ Module UIStrings
 
     ''' <summary>
     ''' Values index the rows of strArray. str_First and str_Last are bounds only, and SStr returns
-    ''' "" for them. A new message goes before str_Last, with str_Last and the ReDim in
-    ''' LoadSAFStrings raised to match.
+    ''' "" for them. A new message goes before str_Last, with str_Last raised to match.
     ''' </summary>
     Public Enum safStrings
         str_First = 0
@@ -51,7 +50,7 @@ Module UIStrings
     Public Sub LoadSAFStrings()
         ' Rows 0 to 25 cover every enum value up to str_Last. Columns 0 to 5 are indexed directly
         ' by SAFLanguageEnum values.
-        ReDim strArray(25, 5)
+        ReDim strArray(safStrings.str_Last, SAFLanguageEnum.saflngRUS)
         '3. ENG
         '4. EST
         '5. RUS
